@@ -264,8 +264,8 @@ ErrHandler:
 						PageDataEeprom(tmpLowSize) = &HFFs
 					Next
 
-					' When data ran past address 4095, the last array element is removed after the
-					' flush and the one before it is re-initialized.
+					' When data ran past address 4095, the empty last array element is removed after
+					' the flush; the page before it keeps its data.
 					If CurrentAddress > 4095 Then
 						ReDim Preserve Eeprom(UBound(Eeprom) - 1)
 						Eeprom(UBound(Eeprom)).Initialize()

@@ -10,12 +10,12 @@ Module basGlobal
 		End Sub
 	End Structure
 
-	'One 32-byte EEPROM page.
+	'One 32-byte EEPROM page. Initialize allocates data once; a page that has it keeps it.
 	Public Structure EepromPage
 		Dim PageStartAddress As Integer
 		Dim data() As Short
 		Public Sub Initialize()
-			ReDim data(31)
+			If data Is Nothing Then ReDim data(31)
 		End Sub
 	End Structure
 
