@@ -170,6 +170,7 @@ Module basFileOpen
 
 ErrHandler:
 
+		If FileReader IsNot Nothing Then FileReader.Close()
 		MsgBox(Err.Description)
 		fncFileOpen = False
 		Exit Function
@@ -284,6 +285,7 @@ ErrHandler:
 
 ErrHandler:
 
+		If FileReader IsNot Nothing Then FileReader.Close()
 		MsgBox(Err.Description)
 		fncFileOpenEeprom = False
 		Exit Function
@@ -393,6 +395,7 @@ ErrHandler:
 
 ErrHandler:
 
+		If FileReader IsNot Nothing Then FileReader.Close()
 		MsgBox(Err.Description)
 		fncFileOpenHex = False
 		Exit Function
