@@ -8,7 +8,7 @@ Imports VB = Microsoft.VisualBasic
 Module basFileOpen
 	Public Declare Function SHBrowseForFolder Lib "shell32.dll" (ByRef lpBrowseInfo As BROWSEINFO) As Integer
 	Public Declare Function SHGetPathFromIDList Lib "shell32.dll" (ByVal pidl As Integer, ByVal pszPath As String) As Integer
-	Public Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByRef lParam As Integer) As Integer
+	Public Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
 	Public Const MAX_PATH As Integer = 260
 	Public Const BIF_RETURNONLYFSDIRS As Integer = &H1s
 	Public Const BIF_DONTGOBELOWDOMAIN As Integer = &H2
