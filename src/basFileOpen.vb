@@ -84,15 +84,7 @@ Module basFileOpen
 		Dim i As Object
 
 		Dim chunk As String
-		Dim length As Short
-		Dim address As Integer
-		Dim typ As Short
-		Dim checksum As Short
-		Dim ExtendedAddress As Integer
-		Dim Readindex As Short
-		Dim Datachunk As Short
 		Dim DataSector As Short
-		Dim NewAddress As Integer
 		Dim Recordtype As Short
 
 		Dim FileReader As New StreamReader(FileName, System.Text.Encoding.Default)
@@ -197,18 +189,8 @@ ErrHandler:
 		Dim i As Object
 
 		Dim chunk As String
-		Dim length As Short
-		Dim address As Integer
-		Dim typ As Short
-		Dim checksum As Short
-		Dim ExtendedAddress As Integer
-		Dim Readindex As Short
-		Dim Datachunk As Short
 		Dim DataSector As Short
-		Dim NewAddress As Integer
 		Dim Recordtype As Short
-
-		chunk = ""
 
 		Dim FileReader As New StreamReader(FileName, System.Text.Encoding.Default)
 
@@ -322,18 +304,9 @@ ErrHandler:
 		Dim i As Object
 
 		Dim chunk As String
-		Dim length As Short
-		Dim address As Integer
-		Dim typ As Short
-		Dim checksum As Short
-		Dim ExtendedAddress As Integer
-		Dim Readindex As Short
 		Dim Datachunk As Short
 		Dim DataSector As Short
-		Dim NewAddress As Integer
 		Dim Recordtype As Short
-
-		chunk = ""
 
 		Dim FileReader As New StreamReader(FileName, System.Text.Encoding.Default)
 
@@ -463,7 +436,6 @@ ErrHandler:
 
 	Public Function CheckPackageFolder(ByRef tmpFolderName As String) As Short
 		Dim AllFiles As String
-		Dim RttFileIndex As Short
 		Dim DestinationPos As Integer
 		Dim fileindex As Short
 		Dim ErrCode As Short
