@@ -81,7 +81,7 @@ Module basFileOpen
 		CurrentAddress = 0
 		StartAddress = 0
 
-		Dim i As Object
+		Dim i As Integer
 
 		Dim chunk As String
 		Dim DataSector As Short
@@ -186,7 +186,7 @@ ErrHandler:
 		CurrentAddress = 0
 		StartAddress = 0
 
-		Dim i As Object
+		Dim i As Integer
 
 		Dim chunk As String
 		Dim DataSector As Short
@@ -301,7 +301,7 @@ ErrHandler:
 		CurrentAddress = 0
 		StartAddress = 0
 
-		Dim i As Object
+		Dim i As Integer
 
 		Dim chunk As String
 		Dim Datachunk As Short
@@ -335,7 +335,7 @@ ErrHandler:
 						' Grows both arrays one page at a time until the page holding
 						' CurrentAddress exists. New pages are &HFF with start index*256; e.g.
 						' address &H1234 lands in page 18 at offset &H34.
-						While UBound(FlashRom) < CurrentAddress \ (256)
+						While UBound(FlashRom) < CurrentAddress \ 256
 							ReDim Preserve FlashRom(UBound(FlashRom) + 1)
 							FlashRom(UBound(FlashRom)).Initialize()
 
@@ -351,7 +351,7 @@ ErrHandler:
 							ReadFlashRom(UBound(ReadFlashRom)).PageStartAddress = UBound(ReadFlashRom) * 256
 						End While
 
-						FlashRom(CurrentAddress \ (256)).data(CurrentAddress Mod 256) = Val("&H" & Mid(chunk, 10 + i * 2, 2) & "&")
+						FlashRom(CurrentAddress \ 256).data(CurrentAddress Mod 256) = Val("&H" & Mid(chunk, 10 + i * 2, 2) & "&")
 						CurrentAddress = CurrentAddress + 1
 					Next
 
