@@ -402,11 +402,7 @@ ErrHandler:
 	''' caller uses the returned arguments.
 	''' </summary>
 	Public Function LimitCharForHex(ByVal e As System.Windows.Forms.KeyPressEventArgs) As System.Windows.Forms.KeyPressEventArgs
-		Dim Key As Char
-
-		Key = e.KeyChar
-
-		Select Case Key
+		Select Case e.KeyChar
 			Case "A"c To "F"c, "0"c To "9"c, Chr(8)
 
 			Case "a"c To "f"c
@@ -420,11 +416,7 @@ ErrHandler:
 
 	'Limit input to decimal digits.
 	Public Function LimitCharForDecimal(ByVal e As System.Windows.Forms.KeyPressEventArgs) As System.Windows.Forms.KeyPressEventArgs
-		Dim Key As Char
-
-		Key = e.KeyChar
-
-		Select Case Key
+		Select Case e.KeyChar
 			Case "0"c To "9"c, Chr(8)
 
 			Case Else
