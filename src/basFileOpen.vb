@@ -65,15 +65,15 @@ Module basFileOpen
 	''' </summary>
 	Public Function fncFileOpen(ByRef FileName As String) As Boolean
 		On Error GoTo ErrHandler
-		Dim tmpLowSize As Short
+		Dim ByteIndex As Short
 
 		ReDim FlashRom(0)
 		FlashRom(0).Initialize()
 
-		For tmpLowSize = 0 To UBound(PageData)
+		For ByteIndex = 0 To UBound(PageData)
 			' &HFF is the erased-flash value, so bytes that no record writes stay blank.
-			PageData(tmpLowSize) = &HFFs
-			FlashRom(0).data(tmpLowSize) = PageData(tmpLowSize)
+			PageData(ByteIndex) = &HFFs
+			FlashRom(0).data(ByteIndex) = PageData(ByteIndex)
 		Next
 
 		OffsetAddress = 0
@@ -131,9 +131,9 @@ Module basFileOpen
 							' the page start, e.g. bank 0 with last byte &H01FF gives &H0100.
 							StartAddress = OffsetAddress * 65536 + CurrentAddress - 255
 							FlashRom(UBound(FlashRom)).PageStartAddress = StartAddress
-							For tmpLowSize = 0 To UBound(PageData)
-								FlashRom(UBound(FlashRom)).data(tmpLowSize) = PageData(tmpLowSize)
-								PageData(tmpLowSize) = &HFFs
+							For ByteIndex = 0 To UBound(PageData)
+								FlashRom(UBound(FlashRom)).data(ByteIndex) = PageData(ByteIndex)
+								PageData(ByteIndex) = &HFFs
 							Next
 							ReDim Preserve FlashRom(UBound(FlashRom) + 1)
 							FlashRom(UBound(FlashRom)).Initialize()
@@ -146,9 +146,9 @@ Module basFileOpen
 					' leave CurrentAddress &H1040 and PageDataIndex &H40, giving &H1000.
 					StartAddress = OffsetAddress * 65536 + CurrentAddress - PageDataIndex
 					FlashRom(UBound(FlashRom)).PageStartAddress = StartAddress
-					For tmpLowSize = 0 To UBound(PageData)
-						FlashRom(UBound(FlashRom)).data(tmpLowSize) = PageData(tmpLowSize)
-						PageData(tmpLowSize) = &HFFs
+					For ByteIndex = 0 To UBound(PageData)
+						FlashRom(UBound(FlashRom)).data(ByteIndex) = PageData(ByteIndex)
+						PageData(ByteIndex) = &HFFs
 					Next
 					PageDataIndex = 0
 
@@ -171,14 +171,14 @@ ErrHandler:
 
 	Public Function fncFileOpenEeprom(ByRef FileName As String) As Boolean
 		On Error GoTo ErrHandler
-		Dim tmpLowSize As Short
+		Dim ByteIndex As Short
 
 		ReDim Eeprom(0)
 		Eeprom(0).Initialize()
 
-		For tmpLowSize = 0 To UBound(PageDataEeprom)
-			PageDataEeprom(tmpLowSize) = &HFFs
-			Eeprom(0).data(tmpLowSize) = PageDataEeprom(tmpLowSize)
+		For ByteIndex = 0 To UBound(PageDataEeprom)
+			PageDataEeprom(ByteIndex) = &HFFs
+			Eeprom(0).data(ByteIndex) = PageDataEeprom(ByteIndex)
 		Next
 
 		OffsetAddress = 0
@@ -229,9 +229,9 @@ ErrHandler:
 							PageDataIndex = 0
 							StartAddress = OffsetAddress * 65536 + CurrentAddress - 31
 							Eeprom(UBound(Eeprom)).PageStartAddress = StartAddress
-							For tmpLowSize = 0 To UBound(PageDataEeprom)
-								Eeprom(UBound(Eeprom)).data(tmpLowSize) = PageDataEeprom(tmpLowSize)
-								PageDataEeprom(tmpLowSize) = &HFFs
+							For ByteIndex = 0 To UBound(PageDataEeprom)
+								Eeprom(UBound(Eeprom)).data(ByteIndex) = PageDataEeprom(ByteIndex)
+								PageDataEeprom(ByteIndex) = &HFFs
 							Next
 							ReDim Preserve Eeprom(UBound(Eeprom) + 1)
 							Eeprom(UBound(Eeprom)).Initialize()
@@ -242,9 +242,9 @@ ErrHandler:
 
 					StartAddress = OffsetAddress * 65536 + CurrentAddress - PageDataIndex
 					Eeprom(UBound(Eeprom)).PageStartAddress = StartAddress
-					For tmpLowSize = 0 To UBound(PageDataEeprom)
-						Eeprom(UBound(Eeprom)).data(tmpLowSize) = PageDataEeprom(tmpLowSize)
-						PageDataEeprom(tmpLowSize) = &HFFs
+					For ByteIndex = 0 To UBound(PageDataEeprom)
+						Eeprom(UBound(Eeprom)).data(ByteIndex) = PageDataEeprom(ByteIndex)
+						PageDataEeprom(ByteIndex) = &HFFs
 					Next
 
 					' When data ran past address 4095, the empty last array element is removed after
@@ -280,18 +280,18 @@ ErrHandler:
 	''' </summary>
 	Public Function fncFileOpenHex(ByRef FileName As String) As Boolean
 		On Error GoTo ErrHandler
-		Dim tmpLowSize As Short
+		Dim ByteIndex As Short
 
 		ReDim FlashRom(0)
 		FlashRom(0).Initialize()
 		ReDim ReadFlashRom(0)
 		ReadFlashRom(0).Initialize()
 
-		For tmpLowSize = 0 To UBound(PageData)
-			PageData(tmpLowSize) = &HFFs
-			FlashRom(0).data(tmpLowSize) = PageData(tmpLowSize)
+		For ByteIndex = 0 To UBound(PageData)
+			PageData(ByteIndex) = &HFFs
+			FlashRom(0).data(ByteIndex) = PageData(ByteIndex)
 			' Only page 0 of ReadFlashRom starts as zeros; pages added later are filled with &HFF.
-			ReadFlashRom(0).data(tmpLowSize) = 0
+			ReadFlashRom(0).data(ByteIndex) = 0
 		Next
 
 		' Offsets are not reset per record here, so a type 2 or 4 record applies to all following
@@ -304,7 +304,6 @@ ErrHandler:
 		Dim i As Integer
 
 		Dim chunk As String
-		Dim Datachunk As Short
 		Dim DataSector As Short
 		Dim Recordtype As Short
 
@@ -342,9 +341,9 @@ ErrHandler:
 							ReDim Preserve ReadFlashRom(UBound(ReadFlashRom) + 1)
 							ReadFlashRom(UBound(ReadFlashRom)).Initialize()
 
-							For Datachunk = 0 To 255
-								FlashRom(UBound(FlashRom)).data(Datachunk) = &HFFs
-								ReadFlashRom(UBound(ReadFlashRom)).data(Datachunk) = &HFFs
+							For ByteIndex = 0 To 255
+								FlashRom(UBound(FlashRom)).data(ByteIndex) = &HFFs
+								ReadFlashRom(UBound(ReadFlashRom)).data(ByteIndex) = &HFFs
 							Next
 
 							FlashRom(UBound(FlashRom)).PageStartAddress = UBound(FlashRom) * 256
