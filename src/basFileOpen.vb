@@ -84,7 +84,7 @@ Module basFileOpen
 		Dim i As Integer
 
 		Dim chunk As String
-		Dim DataSector As Short
+		Dim ByteCount As Short
 		Dim Recordtype As Short
 
 		Dim FileReader As New StreamReader(FileName, System.Text.Encoding.Default)
@@ -111,7 +111,7 @@ Module basFileOpen
 					PageDataIndex = 0
 					CurrentAddress = 0
 				Case 0
-					DataSector = Val("&H" & Mid(chunk, 2, 2) & "&")
+					ByteCount = Val("&H" & Mid(chunk, 2, 2) & "&")
 
 					CurrentAddress = Val("&H" & Mid(chunk, 4, 4) & "&")
 					' The position inside the 256-byte page comes from the low address byte. The
@@ -120,7 +120,7 @@ Module basFileOpen
 					PageDataIndex = Val("&H" & Mid(chunk, 4, 4) & "&") And &HFFs
 
 
-					For i = 0 To DataSector - 1
+					For i = 0 To ByteCount - 1
 						PageData(PageDataIndex) = Val("&H" & Mid(chunk, 10 + i * 2, 2) & "&")
 						PageDataIndex = PageDataIndex + 1
 
@@ -189,7 +189,7 @@ ErrHandler:
 		Dim i As Integer
 
 		Dim chunk As String
-		Dim DataSector As Short
+		Dim ByteCount As Short
 		Dim Recordtype As Short
 
 		Dim FileReader As New StreamReader(FileName, System.Text.Encoding.Default)
@@ -213,7 +213,7 @@ ErrHandler:
 					PageDataIndex = 0
 					CurrentAddress = 0
 				Case 0
-					DataSector = Val("&H" & Mid(chunk, 2, 2) & "&")
+					ByteCount = Val("&H" & Mid(chunk, 2, 2) & "&")
 
 					CurrentAddress = Val("&H" & Mid(chunk, 4, 4) & "&")
 					' Same scheme as flash but with 32-byte pages, so the mask is &H1F and the
@@ -221,7 +221,7 @@ ErrHandler:
 					PageDataIndex = Val("&H" & Mid(chunk, 4, 4) & "&") And &H1Fs
 
 
-					For i = 0 To DataSector - 1
+					For i = 0 To ByteCount - 1
 						PageDataEeprom(PageDataIndex) = Val("&H" & Mid(chunk, 10 + i * 2, 2) & "&")
 						PageDataIndex = PageDataIndex + 1
 
@@ -304,7 +304,7 @@ ErrHandler:
 		Dim i As Integer
 
 		Dim chunk As String
-		Dim DataSector As Short
+		Dim ByteCount As Short
 		Dim Recordtype As Short
 
 		Dim FileReader As New StreamReader(FileName, System.Text.Encoding.Default)
@@ -324,13 +324,13 @@ ErrHandler:
 				Case 4
 					OffsetAddress = Val("&H" & Mid(chunk, 10, 4) & "&") * &H10000
 				Case 0
-					DataSector = Val("&H" & Mid(chunk, 2, 2) & "&")
+					ByteCount = Val("&H" & Mid(chunk, 2, 2) & "&")
 
 					' Here OffsetAddress is a full byte address (segment times &H10 or linear
 					' value times &H10000), so CurrentAddress is absolute.
 					CurrentAddress = Val("&H" & Mid(chunk, 4, 4) & "&") + OffsetAddress
 
-					For i = 0 To DataSector - 1
+					For i = 0 To ByteCount - 1
 						' Grows both arrays one page at a time until the page holding
 						' CurrentAddress exists. New pages are &HFF with start index*256; e.g.
 						' address &H1234 lands in page 18 at offset &H34.
