@@ -426,9 +426,9 @@ ErrHandler:
 	End Function
 
 	Public Function CheckPackageFolder(ByRef tmpFolderName As String) As Short
-		Dim AllFiles As String
-		Dim DestinationPos As Integer
-		Dim fileindex As Short
+		Dim FileName As String
+		Dim DestinationLength As Integer
+		Dim FirmwareFileCount As Short
 		Dim ErrCode As Short
 		Dim portNames() As String
 		portNames = System.IO.Ports.SerialPort.GetPortNames()
@@ -441,32 +441,32 @@ ErrHandler:
 			Exit Function
 		Else
 			If Directory.Exists(tmpFolderName) Then
-				fileindex = 0
+				FirmwareFileCount = 0
 				ReDim ChannelPlanFile(0)
-				AllFiles = Dir(tmpFolderName & "\*.*", FileAttribute.Normal)
+				FileName = Dir(tmpFolderName & "\*.*", FileAttribute.Normal)
 				' Checks run in this order and each file is classed only once. All name matches
 				' ignore case.
-				Do While AllFiles <> ""
+				Do While FileName <> ""
 					' Look for Channel Plan file.
-					If InStr(1, AllFiles, "Channel_Plan_", CompareMethod.Text) Then
+					If InStr(1, FileName, "Channel_Plan_", CompareMethod.Text) Then
 						' ChannelPlanFile always keeps one empty trailing element, so UBound
 						' equals the count of accepted plan files and 0 means none.
-						ChannelPlanFile(UBound(ChannelPlanFile)).FileName = AllFiles
+						ChannelPlanFile(UBound(ChannelPlanFile)).FileName = FileName
 
 						' Length of the destination text between "Channel_Plan_" and the next
 						' underscore, assuming the name starts with that prefix.
 						' "Channel_Plan_EU_x" gives 16 - 13 - 1 = 2 and Destination "EU". With no
 						' later underscore the result is not positive and the file is not kept.
-						DestinationPos = InStr(Len("Channel_Plan_") + 1, AllFiles, "_", CompareMethod.Text) - Len("Channel_Plan_") - 1
+						DestinationLength = InStr(Len("Channel_Plan_") + 1, FileName, "_", CompareMethod.Text) - Len("Channel_Plan_") - 1
 
-						If DestinationPos > 0 And DestinationPos < Len(AllFiles) Then
-							ChannelPlanFile(UBound(ChannelPlanFile)).Destination = Mid(AllFiles, Len("Channel_Plan_") + 1, DestinationPos)
+						If DestinationLength > 0 And DestinationLength < Len(FileName) Then
+							ChannelPlanFile(UBound(ChannelPlanFile)).Destination = Mid(FileName, Len("Channel_Plan_") + 1, DestinationLength)
 							'Insert new element to ChannelPlanFile array
 							ReDim Preserve ChannelPlanFile(UBound(ChannelPlanFile) + 1)
 						End If
 
-					ElseIf InStr(1, AllFiles, "_CPU_", CompareMethod.Text) Then
-						FirmwareFile.MainCpu = AllFiles
+					ElseIf InStr(1, FileName, "_CPU_", CompareMethod.Text) Then
+						FirmwareFile.MainCpu = FileName
 
 						' "V1" is matched anywhere in the name, not only after the model prefix.
 						If InStr(FirmwareFile.MainCpu, "DWT-B01_", CompareMethod.Text) Then
@@ -546,20 +546,20 @@ ErrHandler:
 						Else
 							PackagePID = ""
 						End If
-						' fileindex counts CPU, RM and FPGA files. A second file of the same kind
-						' raises the count, which makes the check below fail, and its name
-						' replaces the earlier one.
-						fileindex = fileindex + 1
-					ElseIf InStr(1, AllFiles, "_RM_", CompareMethod.Text) Then
-						FirmwareFile.RmCpu = AllFiles
-						fileindex = fileindex + 1
+						' FirmwareFileCount counts CPU, RM and FPGA files. A second file of the
+						' same kind raises the count, which makes the check below fail, and its
+						' name replaces the earlier one.
+						FirmwareFileCount = FirmwareFileCount + 1
+					ElseIf InStr(1, FileName, "_RM_", CompareMethod.Text) Then
+						FirmwareFile.RmCpu = FileName
+						FirmwareFileCount = FirmwareFileCount + 1
 
-					ElseIf InStr(1, AllFiles, "_FPGA_", CompareMethod.Text) Then
-						FirmwareFile.Fpga = AllFiles
-						fileindex = fileindex + 1
+					ElseIf InStr(1, FileName, "_FPGA_", CompareMethod.Text) Then
+						FirmwareFile.Fpga = FileName
+						FirmwareFileCount = FirmwareFileCount + 1
 					End If
 
-					AllFiles = Dir()
+					FileName = Dir()
 				Loop
 
 				' PackageType, PackagePID and FirmwareFile are not reset here. With no CPU file in
@@ -568,7 +568,7 @@ ErrHandler:
 					Case 2
 						' Package of Main CPU and RM CPU
 						'------------------------------------------------------------------------
-						If PackagePID = "" Or FirmwareFile.RmCpu = "" Or UBound(ChannelPlanFile) = 0 Or fileindex <> 2 Then
+						If PackagePID = "" Or FirmwareFile.RmCpu = "" Or UBound(ChannelPlanFile) = 0 Or FirmwareFileCount <> 2 Then
 							FlagFilePackageCheck = False
 							ErrCode = 7
 						Else
@@ -579,7 +579,7 @@ ErrHandler:
 					Case 1, 3, 4, 5
 						' Package of Main CPU, RM CPU and FPGA
 						'------------------------------------------------------------------------
-						If PackagePID = "" Or FirmwareFile.RmCpu = "" Or FirmwareFile.Fpga = "" Or UBound(ChannelPlanFile) = 0 Or fileindex <> 3 Then
+						If PackagePID = "" Or FirmwareFile.RmCpu = "" Or FirmwareFile.Fpga = "" Or UBound(ChannelPlanFile) = 0 Or FirmwareFileCount <> 3 Then
 							FlagFilePackageCheck = False
 							ErrCode = 7
 						Else
