@@ -3,8 +3,6 @@ Option Explicit On
 Imports System
 Imports System.IO
 Imports Microsoft.VisualBasic
-Imports Microsoft.VisualBasic.CallType
-Imports VB = Microsoft.VisualBasic
 Module basFileOpen
 	Public Declare Function SHBrowseForFolder Lib "shell32.dll" (ByRef lpBrowseInfo As BROWSEINFO) As Integer
 	Public Declare Function SHGetPathFromIDList Lib "shell32.dll" (ByVal pidl As Integer, ByVal pszPath As String) As Integer
